@@ -45,7 +45,7 @@ Public NotInheritable Class AlwaysSignaledMessageSource
 
     ''' <summary>Get returns True only if the source has an object
     '''  ready. See MessageReady property</summary>
-    Public ReadOnly Property MessageReady() As Boolean
+    Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             Return True
         End Get
@@ -78,7 +78,7 @@ Public NotInheritable Class AlwaysSignaledMessageSource
         End Set
     End Property
 
-    ReadOnly Property Flags() As MessageSourceFlags
+    ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             Return MessageSourceFlags.None
         End Get

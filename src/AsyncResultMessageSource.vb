@@ -52,7 +52,7 @@ Public Class AsyncResultMessageSource
         Return m_AsyncResult
     End Function
 
-    Public ReadOnly Property MessageReady() As Boolean
+    Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
         Get
             ' When neither flag is set, the Get ends without a Return and yields False.
             If m_AsyncResult.CompletedSynchronously Or _
@@ -117,7 +117,7 @@ Public Class AsyncResultMessageSource
         End Set
     End Property
 
-    Public Overridable ReadOnly Property Flags() As MessageSourceFlags
+    Public Overridable ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             ' These flags are fixed: one message per source, whatever the subclass does.
             Return MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose

@@ -8,6 +8,7 @@ Partial Public MustInherit Class GenericMessageSourceBase
     Private m_WaitHandle As ManualResetEvent
     Private m_WaitExpiration As Date
     Public MustOverride Function RetrieveMessage() As Object Implements IMessageSource.RetrieveMessage
+    Public MustOverride ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
     Private m_MessageSourceFlags As MessageSourceFlags = MessageSourceFlags.None
 
     ''' <summary>Use this method to set the status of the m_WaitHandle object
@@ -71,7 +72,7 @@ Partial Public MustInherit Class GenericMessageSourceBase
         End Set
     End Property
 
-    Private ReadOnly Property Flags() As MessageSourceFlags
+    Private ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
         Get
             Return SourceFlags
         End Get

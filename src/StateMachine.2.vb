@@ -38,6 +38,9 @@ Public Interface IMessageSource
     ''' </summary>
     Property WaitExpiration() As DateTime
 
+    ReadOnly Property MessageReady() As Boolean
+    ReadOnly Property Flags() As MessageSourceFlags
+
 End Interface
 
 
@@ -51,6 +54,9 @@ Public Interface IStateMachine
     ''' sources keep their order.
     ''' </summary>
     Property ActiveMessageSources() As IMessageSource()
+    ReadOnly Property InEndState() As Boolean
+    Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource)
+    Sub SendException(ByVal ex As Exception)
 End Interface
 
 

@@ -104,10 +104,10 @@ Public MustInherit Class StateMachine
   End Sub
 
   '  *** methods for handling machine state and message passing ***
-  Protected Overloads Overrides Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource)
+  Protected Overloads Overrides Sub SendMessage(ByVal msg As Object, ByVal source As IMessageSource) Implements IStateMachine.SendMessage
     MyBase.SendMessage(msg, source)
   End Sub
-  Protected Overloads Overrides Sub SendException(ByVal ex As Exception)
+  Protected Overloads Overrides Sub SendException(ByVal ex As Exception) Implements IStateMachine.SendException
     MyBase.SendException(ex)
   End Sub
 
@@ -128,7 +128,7 @@ Public MustInherit Class StateMachine
   ' *** shadow all read-only and write-only property to avoid confusion in descendents ***
 
   ' when this state machine reaches a end state that is safe for abort, then this event will happen
-  Public Overloads NotOverridable Overrides ReadOnly Property MessageReady() As Boolean
+  Public Overloads NotOverridable Overrides ReadOnly Property MessageReady() As Boolean Implements IStateMachine.InEndState
     Get
       Return MyBase.m_InEndState
     End Get

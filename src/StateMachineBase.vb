@@ -411,7 +411,7 @@ Public MustInherit Class StateMachineBase
   ''' This dependency can be used to indicate that further state execution is
   ''' prevented or paused/halted until the marked event occurs.
   ''' </remarks>
-  Public Overridable ReadOnly Property MessageReady() As Boolean
+  Public Overridable ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
     Get
       ' True only while in the EndState. Together with the OneShot flag, the machine signals
       ' once per run.
@@ -428,7 +428,7 @@ Public MustInherit Class StateMachineBase
     End Set
   End Property
 
-  Public Overridable ReadOnly Property Flags() As MessageSourceFlags
+  Public Overridable ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
     Get
       ' OneShot: a machine completes once per run and is not re-armed except by Reset.
       Return MessageSourceFlags.OneShot

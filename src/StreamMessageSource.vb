@@ -114,7 +114,7 @@ Public Class StreamMessageSource
 
   End Sub
 
-  Public ReadOnly Property MessageReady() As Boolean
+  Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
     Get
       ' With nothing outstanding, the source counts as ready.
       If Me.m_CurrentAsync Is Nothing Then
@@ -144,7 +144,7 @@ Public Class StreamMessageSource
     End Get
   End Property
 
-  Public ReadOnly Property Flags() As MessageSourceFlags
+  Public ReadOnly Property Flags() As MessageSourceFlags Implements IMessageSource.Flags
     Get
       ' AutoDispose is not set, so StateMachine does not dispose this source when its sources
       ' are replaced.

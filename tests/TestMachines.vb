@@ -1,0 +1,73 @@
+Imports System.Threading
+
+''' <summary>A state whose actions are given by the test.</summary>
+Public Class TestState
+    Inherits DynamicState
+
+    Public OnEnter As Action(Of TestState)
+    Public OnMessage As Action(Of TestState, Object, IMessageSource)
+    Public OnException As Action(Of TestState, Exception)
+
+    Public Sub New(ByVal name As String, Optional ByVal enter As Action(Of TestState) = Nothing, Optional ByVal message As Action(Of TestState, Object, IMessageSource) = Nothing)
+        MyBase.New(name)
+        OnEnter = enter
+        OnMessage = message
+    End Sub
+
+    Public ReadOnly Property Owner() As StateMachineBase
+        Get
+            Return Machine
+        End Get
+    End Property
+
+    Public Sub MoveTo(ByVal name As String)
+        NextState(name)
+    End Sub
+
+    Public Overrides Sub EnterState()
+        If OnEnter IsNot Nothing Then OnEnter(Me)
+    End Sub
+
+    Public Overrides Sub MessageReceived(ByVal message As Object, ByVal source As IMessageSource)
+        If OnMessage IsNot Nothing Then OnMessage(Me, message, source)
+    End Sub
+
+    Public Overrides Sub ExceptionReceived(ByVal ex As Exception)
+        If OnException IsNot Nothing Then OnException(Me, ex) Else MyBase.ExceptionReceived(ex)
+    End Sub
+End Class
+
+''' <summary>A pooled machine that records what it does.</summary>
+Public Class PooledMachine
+    Inherits StateMachine
+
+    Public ReadOnly Visited As New List(Of String)
+    Public ReadOnly Ended As New ManualResetEvent(False)
+    Public ReadOnly Messages As New List(Of Object)
+
+    Public Sub New(ByVal ParamArray states() As DynamicState)
+        Me.New(StateMachineFlags.None, states)
+    End Sub
+
+    Public Sub New(ByVal flags As StateMachineFlags, ByVal ParamArray states() As DynamicState)
+        MyBase.New(flags, states)
+        StateTransitionMonitor = AddressOf Visited.Add
+        AddHandler ReachedEndState, Sub(sender) Ended.Set()
+    End Sub
+
+    Public Shared Sub Level(ByVal options As SCTraceSwitch.TraceOptions)
+        SetTraceLevel(options)
+    End Sub
+End Class
+
+''' <summary>An unmanaged machine that records what it does.</summary>
+Public Class DirectMachine
+    Inherits UnmanagedStateMachine
+
+    Public ReadOnly Visited As New List(Of String)
+
+    Public Sub New(ByVal ParamArray states() As DynamicState)
+        MyBase.New(StateMachineFlags.None, states)
+        StateTransitionMonitor = AddressOf Visited.Add
+    End Sub
+End Class
