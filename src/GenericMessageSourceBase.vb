@@ -31,8 +31,10 @@ Partial Public MustInherit Class GenericMessageSourceBase
     Public Overridable Sub Dispose() Implements System.IDisposable.Dispose
         GC.SuppressFinalize(Me)
         If Not m_WaitHandle Is Nothing Then
-            ' Closes the event only if MessageReadySignal was ever read.
+            ' Closes the event only if MessageReadySignal was ever read. Clearing the reference
+            ' keeps later calls from using the closed event.
             m_WaitHandle.Close()
+            m_WaitHandle = Nothing
         End If
     End Sub
 

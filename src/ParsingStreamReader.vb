@@ -226,6 +226,8 @@ Public NotInheritable Class ParsingStreamReader
                         Me.m_StartReadWhenSpaceIsAvailable = True
                     End If
                 Else
+                    ' The bytes collected one by one are processed before the end is handled.
+                    Me.TimerCallbackFunction(Nothing)
                     'this is the code for this reading, if it was called
                     'is because the expectations are all fulfilled
                     If (Me.m_flags And ParsingStreamReaderFlags.RequireExplicitStart) = 0 Then

@@ -88,6 +88,12 @@ Public MustInherit Class UnmanagedStateMachine
     End Get
   End Property
 
+  ' after a reset the next message enters the initial state again
+  Public Overrides Sub Reset()
+    MyBase.Reset()
+    Me.FirstMessageCalled = False
+  End Sub
+
   ' indicates that the first message this state machine should process is sent to the start state
   Private FirstMessageCalled As Boolean
 

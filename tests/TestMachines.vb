@@ -1,4 +1,7 @@
+Imports Xunit
 Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>A state whose actions are given by the test.</summary>
 Public Class TestState
@@ -54,6 +57,22 @@ Public Class PooledMachine
         StateTransitionMonitor = AddressOf Visited.Add
         AddHandler ReachedEndState, Sub(sender) Ended.Set()
     End Sub
+
+    ''' <summary>Runs a pooled machine that waits on the source until it has count messages or
+    ''' the end marker Nothing, and returns the machine.</summary>
+    Public Shared Function Collect(ByVal source As IMessageSource, ByVal count As Integer) As PooledMachine
+        Dim machine As PooledMachine = Nothing
+        machine = New PooledMachine(
+            New TestState("Waiting", Sub(s) machine.ActiveMessageSource = source,
+                          Sub(s, m, src)
+                              machine.Messages.Add(m)
+                              If m Is Nothing OrElse machine.Messages.Count = count Then s.MoveTo("Done")
+                          End Sub),
+            New TestState("Done"))
+        machine.Start()
+        Assert.True(machine.Ended.WaitOne(10000), "the machine did not reach its end state")
+        Return machine
+    End Function
 
     Public Shared Sub Level(ByVal options As SCTraceSwitch.TraceOptions)
         SetTraceLevel(options)
