@@ -56,7 +56,7 @@ Public MustInherit Class State
                 'this variable avoid the possibility of not exiting at the right time
                 insideexceptionreceived = True
                 If StateMachineBase.m_TraceSwitch.OnExceptionReceived Then
-
+                    Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.ExceptionReceived, m_Machine, Nothing, Nothing, se), "StateCoder")
                 End If
                 ' If ExceptionReceived aborts the machine and does not return normally, the guard
                 ' stays set for this state.

@@ -56,6 +56,7 @@ Public MustInherit Class StateMachine
 
     ' signal that the target state has been achieved
     If m_TraceSwitch.OnEnterState Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.EnterState, Me, Nothing, Nothing, Nothing), "StateCoder")
     End If
 
     ' call the start method

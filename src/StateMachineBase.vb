@@ -130,6 +130,7 @@ Public MustInherit Class StateMachineBase
 
     ' notify that reset has occurred
     If m_TraceSwitch.OnReset Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.Reset, Me, Nothing, Nothing, Nothing), "StateCoder")
     End If
 
     ' return state machine to virgin state
@@ -183,6 +184,7 @@ Public MustInherit Class StateMachineBase
 
     ' notify that the end state has been detected
     If m_TraceSwitch.OnFinalState Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.FinalState, Me, Nothing, Nothing, Nothing), "StateCoder")
     End If
 
   End Sub
@@ -200,6 +202,7 @@ Public MustInherit Class StateMachineBase
 
     ' signal that the target state has been achieved
     If m_TraceSwitch.OnEnterState Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.EnterState, Me, Nothing, Nothing, Nothing), "StateCoder")
     End If
 
     ' call the start method
@@ -263,6 +266,7 @@ Public MustInherit Class StateMachineBase
 
     ' signal that a state transition has occurred
     If m_TraceSwitch.OnStateTransition Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.StateTransition, Me, Nothing, Nothing, Nothing), "StateCoder")
     End If
 
     ' call the state transition indicator function that all user implementations should
@@ -294,6 +298,7 @@ Public MustInherit Class StateMachineBase
     ' The current state must already be set. This base version never enters the InitialState
     ' itself, and with no current state the call raises a NullReferenceException.
     If m_TraceSwitch.OnMessageReceived Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.MessageReceived, Me, msg, source, Nothing), "StateCoder")
     End If
 
     ' always call start message first, only once
@@ -323,6 +328,7 @@ Public MustInherit Class StateMachineBase
     ' The state always receives the exception first. Only after that can the machine be forced
     ' to the EndState.
     If m_TraceSwitch.OnExceptionReceived Then
+      Trace.WriteLine(New StateCoderTraceEvent(SCTraceSwitch.TraceOptions.ExceptionReceived, Me, Nothing, Nothing, ex), "StateCoder")
     End If
 
     ' pass on exception as a message to the state object

@@ -344,6 +344,8 @@ Public NotInheritable Class StateManager
       builder.Append(ControlChars.CrLf)
     Next
 
+    Trace.WriteLine(builder.ToString(), "StateManager")
+
   End Sub
 
 
