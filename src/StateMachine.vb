@@ -93,9 +93,9 @@ Public MustInherit Class StateMachine
     Else
 
       ' registered with state manager
-      If Me.m_NotYetRegistered AndAlso Not (Me.m_InEnterState Or Me.m_InEndState) Then
-        ' Registration is skipped during nested entry and in the EndState, and happens only once
-        ' per run.
+      If Me.m_NotYetRegistered AndAlso Not (Me.m_InEnterState Or Me.m_InEndState) AndAlso Me.m_ActiveMessageSources IsNot Nothing Then
+        ' Registration is skipped during nested entry, in the EndState and without message
+        ' sources (Start then refuses the machine), and happens only once per run.
         StateManager.RegisterNewStateMachine(Me, Me.m_InitializationFlags)
         Me.m_NotYetRegistered = False
       End If

@@ -127,6 +127,10 @@ Public MustInherit Class StateMachineBase
 
     ' allow machine to run once more
     Me.m_InEndState = False
+    ' the end-state signal is cleared together with the flag that it reports
+    SyncLock StateMachineBase.synchandle
+      If Me.m_EndStateEvent IsNot Nothing Then Me.m_EndStateEvent.Reset()
+    End SyncLock
 
     ' notify that reset has occurred
     If m_TraceSwitch.OnReset Then

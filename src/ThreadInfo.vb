@@ -55,6 +55,10 @@ Friend Class ThreadInfo
     ' interrupted, if not you can assume a thread is not actively waiting.)
     Private m_InterruptableWait As Boolean
 
+    ' Set when a machine is added or removed, so that a wait begun just before the change
+    ' still wakes up.
+    Private m_WakeUp As New AutoResetEvent(False)
+
 #End Region
 
 #Region " The thread process "
@@ -98,14 +102,13 @@ Friend Class ThreadInfo
                     End SyncLock
                 Else
                     Try
-                        ' This flag gates Interrupt in AddStateMachine, RemoveStateMachine and
-                        ' KillTheThread. It limits interrupts to this sleep and the WaitAny,
-                        ' never during delivery.
+                        ' This flag gates Interrupt in KillTheThread. It limits interrupts to
+                        ' this sleep and the WaitAny, never during delivery.
                         m_InterruptableWait = True
 
                         ' There are no state machines in this thread. We just wait to be killed
                         ' or be signalled to be recycled.
-                        Thread.Sleep(Timeout.Infinite)
+                        m_WakeUp.WaitOne()
 
                     Catch thr As ThreadInterruptedException
 
@@ -125,6 +128,7 @@ Friend Class ThreadInfo
 
                     End Try
                 End If
+                If m_StateMachines.Count = 0 Then Continue While
             End If
 
             ' Set when any message is delivered, which skips the wait so polling restarts at
@@ -362,8 +366,8 @@ Friend Class ThreadInfo
                         ' or to throw an exception to all state machines does sound good.
                     End Try
                 End SyncLock
+                WaitHandles.Add(m_WakeUp)
 
-                ' With no handles the cycle restarts at once without blocking.
                 If WaitHandles.Count > 0 Then
                     Try
                         Dim EnumWaitHandles As WaitHandle()
@@ -445,9 +449,7 @@ Friend Class ThreadInfo
             m_StateMachines.Add(machine)
 
             ' If state machine is wainting, wake it up to do the job
-            If (m_Thread.ThreadState And ThreadState.WaitSleepJoin) <> 0 AndAlso m_InterruptableWait Then
-                m_Thread.Interrupt()
-            End If
+            m_WakeUp.Set()
 
             ' The thread is started by the first machine added. The spin holds the lock until
             ' the state leaves Unstarted, so a second add cannot call Start again.
@@ -480,9 +482,7 @@ Friend Class ThreadInfo
         m_StateMachines.Remove(machine)
 
         ' If state machine is wainting, wake it up to do the job
-        If (m_Thread.ThreadState And ThreadState.WaitSleepJoin) <> 0 AndAlso m_InterruptableWait Then
-            m_Thread.Interrupt()
-        End If
+        m_WakeUp.Set()
     End Sub
 
     ''' <summary>

@@ -47,6 +47,8 @@ Public Class PooledMachine
     Public ReadOnly Visited As New List(Of String)
     Public ReadOnly Ended As New ManualResetEvent(False)
     Public ReadOnly Messages As New List(Of Object)
+    Public ReadOnly Threads As New List(Of Integer)
+    Public Waiting As TestState
 
     Public Sub New(ByVal ParamArray states() As DynamicState)
         Me.New(StateMachineFlags.None, states)
@@ -58,17 +60,25 @@ Public Class PooledMachine
         AddHandler ReachedEndState, Sub(sender) Ended.Set()
     End Sub
 
-    ''' <summary>Runs a pooled machine that waits on the source until it has count messages or
-    ''' the end marker Nothing, and returns the machine.</summary>
-    Public Shared Function Collect(ByVal source As IMessageSource, ByVal count As Integer) As PooledMachine
+    ''' <summary>A machine that waits on the source and records its messages until it has count
+    ''' of them or the end marker Nothing, then goes to its end state "Done".</summary>
+    Public Shared Function OnSource(ByVal source As IMessageSource, ByVal count As Integer, Optional ByVal flags As StateMachineFlags = StateMachineFlags.None) As PooledMachine
         Dim machine As PooledMachine = Nothing
-        machine = New PooledMachine(
+        machine = New PooledMachine(flags,
             New TestState("Waiting", Sub(s) machine.ActiveMessageSource = source,
                           Sub(s, m, src)
                               machine.Messages.Add(m)
+                              machine.Threads.Add(Thread.CurrentThread.ManagedThreadId)
                               If m Is Nothing OrElse machine.Messages.Count = count Then s.MoveTo("Done")
                           End Sub),
             New TestState("Done"))
+        machine.Waiting = CType(machine.GetState("Waiting"), TestState)
+        Return machine
+    End Function
+
+    ''' <summary>Starts OnSource's machine and waits for its end.</summary>
+    Public Shared Function Collect(ByVal source As IMessageSource, ByVal count As Integer) As PooledMachine
+        Dim machine As PooledMachine = OnSource(source, count)
         machine.Start()
         Assert.True(machine.Ended.WaitOne(10000), "the machine did not reach its end state")
         Return machine
@@ -90,3 +100,14 @@ Public Class DirectMachine
         StateTransitionMonitor = AddressOf Visited.Add
     End Sub
 End Class
+
+Public Module Refusals
+    ''' <summary>Asserts that the action throws a StateException of exactly that type with the key's message.</summary>
+    Public Sub Refused(ByVal key As String, ByVal action As Action)
+        Assert.Equal(StateException.GetResourceString(key), Assert.Throws(Of StateException)(action).Message)
+    End Sub
+
+    Public Sub Refused(ByVal key As String, ByVal action As Func(Of Object))
+        Assert.Equal(StateException.GetResourceString(key), Assert.Throws(Of StateException)(action).Message)
+    End Sub
+End Module

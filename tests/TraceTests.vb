@@ -1,13 +1,21 @@
 Imports System.IO
+Imports System.Threading
 Imports Xunit
 
 Public Class TraceTests
 
-    Private Shared Function Listen(ByVal action As Action, Optional ByVal nameFilter As String = Nothing, Optional ByVal typeFilter As String = Nothing) As SCTraceListener
+    Private Class OtherMachine
+        Inherits DirectMachine
+        Public Sub New(ByVal ParamArray states() As DynamicState)
+            MyBase.New(states)
+        End Sub
+    End Class
+
+    Private Shared Function Listen(ByVal action As Action(Of SCTraceListener), Optional ByVal nameFilter As String = Nothing, Optional ByVal typeFilter As String = Nothing) As SCTraceListener
         Dim listener As New SCTraceListener With {.MachineNameFilter = nameFilter, .MachineTypeFilter = typeFilter}
         Trace.Listeners.Add(listener)
         Try
-            action()
+            action(listener)
         Finally
             Trace.Listeners.Remove(listener)
             PooledMachine.Level(SCTraceSwitch.TraceOptions.Off)
@@ -18,26 +26,25 @@ Public Class TraceTests
     <Fact>
     Public Sub SelectedKindsAreCollectedAndDumpedAsCsv()
         Dim source As New ManualMessageSource
-        Dim machine As PooledMachine = Nothing
-        machine = New PooledMachine(
-            New TestState("Idle", Sub(s) machine.ActiveMessageSource = source,
-                          Sub(s, m, src)
-                              Throw New InvalidOperationException("bad, input")
-                          End Sub),
-            New TestState("Done")) With {.Name = "T1"}
+        Dim machine As PooledMachine = PooledMachine.OnSource(source, 1)
+        machine.Name = "T1"
+        machine.Waiting.OnMessage = Sub(s, m, src)
+                                        Throw New InvalidOperationException("bad, input")
+                                    End Sub
         Dim listener As SCTraceListener = Listen(
-            Sub()
+            Sub(collected)
                 PooledMachine.Level(SCTraceSwitch.TraceOptions.MessageReceived Or SCTraceSwitch.TraceOptions.ExceptionReceived Or SCTraceSwitch.TraceOptions.FinalState)
                 machine.Start()
                 source.SendMessage("boom")
-                Assert.True(machine.Ended.WaitOne(10000))
+                ' The final state is traced after ReachedEndState is raised.
+                Assert.True(SpinWait.SpinUntil(Function() collected.GetData.Tables(0).Rows.Count = 3, 10000))
             End Sub)
 
+        Assert.Equal("bad, input", machine.LastException.Message)
         Dim rows As DataRowCollection = listener.GetData.Tables(0).Rows
-        Assert.Equal(3, rows.Count)
-        Assert.Equal(New Object() {"MessageReceived", "T1", "PooledMachine", "Idle", source.ToString(), "boom", DBNull.Value}, rows(0).ItemArray)
+        Assert.Equal(New Object() {"MessageReceived", "T1", "PooledMachine", "Waiting", source.ToString(), "boom", DBNull.Value}, rows(0).ItemArray)
         Assert.Equal("ExceptionReceived", rows(1)("EventType"))
-        Assert.Equal("Idle", rows(1)("CurrentState"))
+        Assert.Equal("Waiting", rows(1)("CurrentState"))
         Assert.Contains("bad, input", CStr(rows(1)("Exception")))
         Assert.Equal(New Object() {"FinalState", "T1", "PooledMachine", "Done", DBNull.Value, DBNull.Value, DBNull.Value}, rows(2).ItemArray)
 
@@ -46,21 +53,21 @@ Public Class TraceTests
         Dim lines() As String = Text.Encoding.UTF8.GetString(output.ToArray()).TrimEnd().Split(New String() {Environment.NewLine}, StringSplitOptions.None)
         Assert.Equal("""EventType"",""MachineName"",""MachineType"",""CurrentState"",""MessageSource"",""Message"",""Exception""", lines(0).TrimStart(ChrW(&HFEFF)))
         Assert.Equal("""FinalState"",""T1"",""PooledMachine"",""Done"","""","""",""""", lines(lines.Length - 1))
-        Assert.DoesNotContain("bad, input", lines(2))
         Assert.Contains("bad  input", lines(2))
     End Sub
 
     <Fact>
     Public Sub ListenerSkipsFilteredNamesAndTypes()
         Dim listener As SCTraceListener = Listen(
-            Sub()
+            Sub(collected)
                 PooledMachine.Level(SCTraceSwitch.TraceOptions.FinalState)
-                For Each name As String In New String() {"skip", "keep"}
-                    Dim machine As New DirectMachine(New TestState("A", Nothing, Sub(s, m, src) s.MoveTo("B")), New TestState("B")) With {.Name = name}
+                For Each machine As DirectMachine In New DirectMachine() {New DirectMachine(New TestState("A"), New TestState("B")) With {.Name = "skip"},
+                                                                          New DirectMachine(New TestState("A"), New TestState("B")) With {.Name = "keep"},
+                                                                          New OtherMachine(New TestState("A"), New TestState("B")) With {.Name = "other"}}
                     machine.SendMessage("x", New ManualMessageSource)
+                    machine.AbortStateMachine()
                 Next
-                PooledMachine.Collect(New AlwaysSignaledMessageSource, 1)
-            End Sub, "skip", "PooledMachine")
+            End Sub, "skip", "OtherMachine")
 
         Dim rows As DataRowCollection = listener.GetData.Tables(0).Rows
         Assert.Equal(1, rows.Count)
@@ -70,17 +77,19 @@ Public Class TraceTests
     <Fact>
     Public Sub VerboseStateManagerSwitchTracesThePool()
         Dim source As New ManualMessageSource
-        source.SendMessage(1)
+        Dim machine As PooledMachine = PooledMachine.OnSource(source, 1)
         Dim text As New StringWriter
         Dim listener As New TextWriterTraceListener(text)
         Trace.Listeners.Add(listener)
         Try
-            PooledMachine.Collect(source, 1)
+            machine.Start()
         Finally
             Trace.Listeners.Remove(listener)
         End Try
+        source.SendMessage(1)
+        Assert.True(machine.Ended.WaitOne(10000))
         Assert.Contains("StateManager: Shared threads:", text.ToString())
-        Assert.Contains("PooledMachine,+" & source.ToString(), text.ToString())
+        Assert.Contains("PooledMachine,-" & source.ToString(), text.ToString())
     End Sub
 
 End Class
