@@ -40,8 +40,10 @@ Public Class StreamMessageSource
       Me.m_ExceptionMessage = ex
     End Try
     ' Cleared after the results are stored, so MessageReady turns True only once BytesRead and
-    ' the exception are current.
-    Me.m_CurrentAsync = Nothing
+    ' the exception are current. The lock waits for BeginRead to have stored the operation.
+    SyncLock Me
+      Me.m_CurrentAsync = Nothing
+    End SyncLock
 
   End Sub
   Private Sub AsyncWriteCallbackFunction(ByVal ar As IAsyncResult)
@@ -51,7 +53,9 @@ Public Class StreamMessageSource
     Catch ex As Exception
       Me.m_ExceptionMessage = ex
     End Try
-    Me.m_CurrentAsync = Nothing
+    SyncLock Me
+      Me.m_CurrentAsync = Nothing
+    End SyncLock
   End Sub
 
 
@@ -82,8 +86,10 @@ Public Class StreamMessageSource
       Throw New StateException("AsyncInProgress")
     End If
 
-    ' possible race conditions below
-    Me.m_CurrentAsync = Me.m_InternalStream.BeginRead(Buffer, Offset, Count, AddressOf Me.AsyncReadCallbackFunction, Nothing)
+    ' the callback clears the operation only after it has been stored here
+    SyncLock Me
+      Me.m_CurrentAsync = Me.m_InternalStream.BeginRead(Buffer, Offset, Count, AddressOf Me.AsyncReadCallbackFunction, Nothing)
+    End SyncLock
 
     ' this is the synchronous shortcut case - state machine must handle two different pathways
     If Me.m_CurrentAsync.CompletedSynchronously Then
@@ -104,8 +110,10 @@ Public Class StreamMessageSource
       Throw New StateException("AsyncInProgress")
     End If
 
-    ' possible race conditions below
-    Me.m_CurrentAsync = Me.m_InternalStream.BeginWrite(Buffer, Offset, Count, AddressOf Me.AsyncWriteCallbackFunction, Nothing)
+    ' the callback clears the operation only after it has been stored here
+    SyncLock Me
+      Me.m_CurrentAsync = Me.m_InternalStream.BeginWrite(Buffer, Offset, Count, AddressOf Me.AsyncWriteCallbackFunction, Nothing)
+    End SyncLock
 
     ' this is the synchronous shortcut case - state machine must handle two different pathways
     If Me.m_CurrentAsync.CompletedSynchronously Then
@@ -116,11 +124,12 @@ Public Class StreamMessageSource
 
   Public ReadOnly Property MessageReady() As Boolean Implements IMessageSource.MessageReady
     Get
-      ' With nothing outstanding, the source counts as ready.
+      ' With nothing outstanding, the source counts as ready. An operation is outstanding until
+      ' its callback has stored the results.
       If Me.m_CurrentAsync Is Nothing Then
         Return True
       Else
-        Return Me.m_CurrentAsync.IsCompleted
+        Return False
       End If
     End Get
   End Property

@@ -18,11 +18,43 @@ Public Class UnmanagedMachineTests
         Assert.Equal(New String() {"Start"}, machine.Visited.ToArray())
         machine.SendMessage("stop", Nothing)
         Assert.True(machine.MessageReady)
+        Assert.Null(machine.LastException)
 
         machine.Reset()
         Assert.False(machine.MessageReady)
-        machine.SendMessage("stop", Nothing)
+        machine.SendMessage("wait", Nothing)
+        Dim failure As New TimeoutException
+        machine.SendException(failure)
+        Assert.Same(failure, machine.LastException)
         Assert.Equal(New String() {"Start", "End", "Start", "End"}, machine.Visited.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TransitionToUnknownStateIsKeptAndEndsTheMachine()
+        Dim machine As New DirectMachine(New TestState("Start", Nothing, Sub(s, m, src) s.MoveTo("Nowhere")), New TestState("End"))
+        machine.SendMessage("go", Nothing)
+        Assert.True(machine.MessageReady)
+        Assert.Equal(StateException.GetResourceString("InvalidState"), machine.LastException.Message)
+    End Sub
+
+    <Fact>
+    Public Sub AbortEndsARunningMachineAndIsIgnoredAfterTheEnd()
+        Dim machine As DirectMachine = TwoStep()
+        machine.SendMessage("wait", Nothing)
+        machine.AbortStateMachine()
+        Assert.True(machine.MessageReady)
+        Assert.IsType(Of StateAbortException)(machine.LastException)
+
+        machine.LastException = Nothing
+        machine.AbortStateMachine()
+        Assert.Null(machine.LastException)
+    End Sub
+
+    <Fact>
+    Public Sub ExceptionMessagesComeFromResourcesOrFallBackToTheKey()
+        Assert.Equal("The state machine has already been started.", New StateException("MachineAlreadyStarted").Message)
+        Assert.Equal("no such key", New StateException("no such key").Message)
+        Assert.Equal("The state is not valid: Lost", New StateInvalidException("Lost").Message)
     End Sub
 
 End Class
