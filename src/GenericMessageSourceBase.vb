@@ -59,6 +59,8 @@ Partial Public MustInherit Class GenericMessageSourceBase
                 'If there is an existing waithandle we might need to signal it or reset it
                 SetExistingWaitHandle(MessageReady)
             End If
+            ' A message that arrived while the event was made or reset above still signals it.
+            If MessageReady Then m_WaitHandle.Set()
             Return m_WaitHandle
         End Get
     End Property

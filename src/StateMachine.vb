@@ -37,9 +37,10 @@ Public MustInherit Class StateMachine
     Me.SetNextState(Me.m_InitialStateKey)
 
     ' detect illegal forwarding to the end state condition
-    If (Me.m_ActiveMessageSources Is Nothing) AndAlso (Me.m_InEndState = False) Then
+    If Me.m_NotYetRegistered AndAlso (Me.m_InEndState = False) Then
       ' This check runs after the initial state's EnterState, so sources assigned during entry
-      ' count. A machine that went straight to the EndState needs none.
+      ' count: only a machine with sources was registered. A machine that went straight to the
+      ' EndState needs none. Once registered, the pool thread may already have taken the sources.
       Throw New StateException("MissingMessageSource")
     End If
 

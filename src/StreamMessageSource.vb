@@ -89,12 +89,12 @@ Public Class StreamMessageSource
     ' the callback clears the operation only after it has been stored here
     SyncLock Me
       Me.m_CurrentAsync = Me.m_InternalStream.BeginRead(Buffer, Offset, Count, AddressOf Me.AsyncReadCallbackFunction, Nothing)
-    End SyncLock
 
-    ' this is the synchronous shortcut case - state machine must handle two different pathways
-    If Me.m_CurrentAsync.CompletedSynchronously Then
-      Me.AsyncReadCallbackFunction(Me.m_CurrentAsync)
-    End If
+      ' this is the synchronous shortcut case - state machine must handle two different pathways
+      If Me.m_CurrentAsync.CompletedSynchronously Then
+        Me.AsyncReadCallbackFunction(Me.m_CurrentAsync)
+      End If
+    End SyncLock
 
   End Sub
 
@@ -113,12 +113,12 @@ Public Class StreamMessageSource
     ' the callback clears the operation only after it has been stored here
     SyncLock Me
       Me.m_CurrentAsync = Me.m_InternalStream.BeginWrite(Buffer, Offset, Count, AddressOf Me.AsyncWriteCallbackFunction, Nothing)
-    End SyncLock
 
-    ' this is the synchronous shortcut case - state machine must handle two different pathways
-    If Me.m_CurrentAsync.CompletedSynchronously Then
-      Me.AsyncWriteCallbackFunction(Me.m_CurrentAsync)
-    End If
+      ' this is the synchronous shortcut case - state machine must handle two different pathways
+      If Me.m_CurrentAsync.CompletedSynchronously Then
+        Me.AsyncWriteCallbackFunction(Me.m_CurrentAsync)
+      End If
+    End SyncLock
 
   End Sub
 

@@ -138,8 +138,12 @@ Friend Class ThreadInfo
             ' Go thru all state machine to receive and deliver messages.
             Do While True
 
-                ' Retrieve state machine for this thread
-                SM = DirectCast(m_StateMachines.Item(StatemachineIndex), StateMachine)
+                ' Retrieve state machine for this thread. An abort from another thread may have
+                ' removed it since the count was read.
+                SyncLock m_StateMachines.SyncRoot
+                    If StatemachineIndex >= m_StateMachines.Count Then Exit Do
+                    SM = DirectCast(m_StateMachines.Item(StatemachineIndex), StateMachine)
+                End SyncLock
 
                 ' Machines are removed here even when ReleaseMachine is never called. Removing
                 ' one shifts the list down, so the index steps back to revisit the same slot.
