@@ -126,11 +126,7 @@ Public Class StreamMessageSource
     Get
       ' With nothing outstanding, the source counts as ready. An operation is outstanding until
       ' its callback has stored the results.
-      If Me.m_CurrentAsync Is Nothing Then
-        Return True
-      Else
-        Return False
-      End If
+      Return Me.m_CurrentAsync Is Nothing
     End Get
   End Property
 

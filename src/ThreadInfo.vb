@@ -128,7 +128,6 @@ Friend Class ThreadInfo
 
                     End Try
                 End If
-                If m_StateMachines.Count = 0 Then Continue While
             End If
 
             ' Set when any message is delivered, which skips the wait so polling restarts at
