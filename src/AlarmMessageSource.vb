@@ -58,8 +58,11 @@ Public NotInheritable Class AlarmMessageSource
 
     Private Sub Callback(ByVal State As Object)
         ' The flag is set before the event, so a waiter woken by the event sees MessageReady True.
-        Me.m_TimerElapsed = True
-        SetExistingWaitHandle(True)
+        ' The lock keeps an elapse from falling between RetrieveMessage's read and reset.
+        SyncLock Me
+            Me.m_TimerElapsed = True
+            SetExistingWaitHandle(True)
+        End SyncLock
     End Sub
 
     ''' <summary>Returns a boolean if the time is elapsed and depletes the internal state of this class to signal the
@@ -71,10 +74,13 @@ Public NotInheritable Class AlarmMessageSource
     Public Overrides Function RetrieveMessage() As Object
         ' Several elapses before retrieval collapse into one message, because the flag is a
         ' Boolean, not a count.
-        Dim temp As Boolean = Me.m_TimerElapsed
-        Me.m_TimerElapsed = False
-        ' Resetting the event keeps the machine from waking again until the next Callback.
-        Me.SetExistingWaitHandle(False)
+        Dim temp As Boolean
+        SyncLock Me
+            temp = Me.m_TimerElapsed
+            Me.m_TimerElapsed = False
+            ' Resetting the event keeps the machine from waking again until the next Callback.
+            Me.SetExistingWaitHandle(False)
+        End SyncLock
         ' Boxed Boolean; False if nothing had elapsed since the last retrieval.
         Return temp
     End Function

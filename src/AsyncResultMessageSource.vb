@@ -83,16 +83,18 @@ Public Class AsyncResultMessageSource
         Dim parentobject As AsyncResultMessageSource
         ' Matching is by reference. Only the first registered source holding this exact result is
         ' called. A completion whose source has not been constructed yet, or was already disposed,
-        ' reaches no instance.
-        For Each parentobject In MessageSources
-            'out of the list in MessageSources, look for the object that 
-            'is using the fired asynchronous mechanism and dispatch the event
-            'to the proper class instance
-            If parentobject.m_AsyncResult Is ar Then
-                parentobject.AsyncCallbackFunction(ar)
-                Exit For
-            End If
-        Next
+        ' reaches no instance. The list is walked under its lock, as New and Dispose change it.
+        SyncLock MessageSources.SyncRoot
+            For Each parentobject In MessageSources
+                'out of the list in MessageSources, look for the object that 
+                'is using the fired asynchronous mechanism and dispatch the event
+                'to the proper class instance
+                If parentobject.m_AsyncResult Is ar Then
+                    parentobject.AsyncCallbackFunction(ar)
+                    Exit For
+                End If
+            Next
+        End SyncLock
     End Sub
 
     ''' <summary>Use this function in your inheriting class to place some

@@ -69,9 +69,12 @@ Public Class ContainsStateAttribute
 
         Dim attrobj As Object
         For Each attrobj In attr
-            ' StateType 1 marks the initial state and 2 the final state. A FinalState
-            ' attribute seen after an InitialState one raises InitialAndEndMatch.
+            ' StateType 1 marks the initial state and 2 the final state. A state that carries
+            ' both attributes, in either order, raises InitialAndEndMatch.
             If TypeOf attrobj Is InitialStateAttribute Then
+                If (StateType = 2) Then
+                    Throw New StateException("InitialAndEndMatch")
+                End If
                 StateType = 1
             End If
             If TypeOf attrobj Is FinalStateAttribute Then

@@ -64,6 +64,11 @@ Public NotInheritable Class ParsingStreamReader
     ''' m_NextReadLocation.
     ''' </summary>
     Private m_SingleCharBuf() As Byte = New Byte() {0}
+    ''' <summary>
+    ''' Kept from one buffer to the next, so a character whose bytes are split across two reads
+    ''' is decoded whole.
+    ''' </summary>
+    Private m_Decoder As Decoder
     ''' <summary>Instantiates a new ParsingStreamReader object
     '''  by associating it with a base stream.  It is also necessary to specify 
     ''' the parser function, that is the function that put out strings into the internal queue</summary>
@@ -114,9 +119,10 @@ Public NotInheritable Class ParsingStreamReader
         Dim datadecoder As Decoder, charcount As Integer
         Dim ncalculated() As Char
         Dim storedcharlength As Integer
-        ' A fresh decoder is taken for each buffer, so no decoder state carries from one read to
-        ' the next.
-        datadecoder = m_Encoding.GetDecoder()
+        ' One decoder serves every buffer, so the bytes of a character split across two reads
+        ' carry over to the next.
+        If m_Decoder Is Nothing Then m_Decoder = m_Encoding.GetDecoder()
+        datadecoder = m_Decoder
 
         ' Zero bytes means end of stream, or a stop through StopRead.
         If validbytes = 0 Then
@@ -254,12 +260,17 @@ Public NotInheritable Class ParsingStreamReader
     ''' <remarks>Use StopRead() when the state machine has been asynchronously killed
     '''  externally for reasons not visible by this class.</remarks>
     Public Sub StopRead()
-        'Make ProcessIncomingBuffer process whatever queued and update the
-        'Queue shutdown flag
-        Me.ProcessIncomingBuffer(0)
-        ' A Nothing base stream stops restarts in RetrieveMessage and makes it append an end
-        ' marker after the last data.
-        Me.m_BaseStream = Nothing
+        ' Under the lock that the read callback and the timer hold. A reader already stopped
+        ' queues nothing more.
+        SyncLock m_ParsedQueue
+            If Me.m_BaseStream Is Nothing Then Return
+            'Make ProcessIncomingBuffer process whatever queued and update the
+            'Queue shutdown flag
+            Me.ProcessIncomingBuffer(0)
+            ' A Nothing base stream stops restarts in RetrieveMessage and makes it append an end
+            ' marker after the last data.
+            Me.m_BaseStream = Nothing
+        End SyncLock
     End Sub
     ''' <summary>starts the read operation after the object has been initialized.  
     '''  Attach al handelers, etc before calling this function with the
@@ -278,8 +289,8 @@ Public NotInheritable Class ParsingStreamReader
             End If
 
         Catch ex As Exception
-            ' If BeginRead throws, including after StopRead has cleared the stream, the end marker
-            ' is queued.
+            ' If BeginRead throws, the end marker is queued, unless StopRead has already cleared
+            ' the stream and queued it.
             StopRead()
         End Try
 

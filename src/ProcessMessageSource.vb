@@ -57,9 +57,9 @@ Public NotInheritable Class ProcessMessageSource
             ' exited.
             Me.m_processtostring = Me.m_process.ToString
         Catch i As InvalidOperationException
-            ' The failure is accepted only when the exit handler has already recorded the exit;
-            ' otherwise it is rethrown.
-            If Me.m_processterminated Then
+            ' The failure is accepted only when the process has exited, whether or not the exit
+            ' handler has run yet; otherwise it is rethrown.
+            If Me.m_processterminated OrElse Me.m_process.HasExited Then
                 'process has exited in between tests
                 Me.m_processtostring = ""
             Else
@@ -115,7 +115,7 @@ Public NotInheritable Class ProcessMessageSource
         Try
             Me.m_processtostring = Me.m_process.ToString
         Catch i As InvalidOperationException
-            If Me.m_processterminated Then
+            If Me.m_processterminated OrElse Me.m_process.HasExited Then
                 'process has exited in between tests
                 Me.m_processtostring = ""
             Else

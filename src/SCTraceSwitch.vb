@@ -480,8 +480,10 @@ Public Class SCTraceListener
                     If TypeOf item Is String Then
                         strval = CStr(item)
                         ' Commas inside values are replaced with spaces, so they cannot split
-                        ' a field. For example, "a,b" is written as "a b".
+                        ' a field. For example, "a,b" is written as "a b". Quotes are doubled,
+                        ' so they cannot end the field.
                         strval = strval.Replace(","c, " "c)
+                        strval = strval.Replace("""", """""")
                         fout.Write("""" + strval + """")
                     Else
                         ' Non-string items such as DBNull are written as an empty quoted

@@ -66,6 +66,8 @@ Public MustInherit Class State
                 insideexceptionreceived = False
             End If
         Catch ex As Exception
+            ' Any other failure of the transition goes on to the caller's error handling.
+            Throw
         End Try
     End Sub
 

@@ -85,7 +85,7 @@ Public MustInherit Class StateMachine
       ' * setup end state processing *
       If Not (Me.m_InEndState) Then
         ' The end state is recorded first. Clearing the sources afterwards is still accepted
-        ' because Nothing returns before the end-state check, and it disposes AutoDispose
+        ' because the end-state check refuses only a list, and it disposes AutoDispose
         ' sources.
         Me.SetEndState(False)
         Me.ActiveMessageSources = Nothing
@@ -178,17 +178,21 @@ Public MustInherit Class StateMachine
       Dim source As IMessageSource
       Dim disposable As IDisposable
 
+      ' no message sources are allowed once the end state has been reached
+      If m_InEndState AndAlso Value IsNot Nothing Then
+        Throw New StateException("InvalidMessageSource")
+      End If
+
       ' release the sources that are marked for automatic disposal
       If m_ActiveMessageSources IsNot Nothing Then
         For Each source In m_ActiveMessageSources
-          ' AutoDispose sources in the old list are disposed on every assignment, including when
-          ' the same array is assigned again.
-          If source.Flags And MessageSourceFlags.AutoDispose Then
+          ' AutoDispose sources in the old list are disposed unless the new list keeps them.
+          If (source.Flags And MessageSourceFlags.AutoDispose) <> 0 AndAlso (Value Is Nothing OrElse Array.IndexOf(Value, source) < 0) Then
             Try
               disposable = CType(source, IDisposable)
+              disposable.Dispose()
             Catch
             End Try
-            disposable.Dispose()
           End If
         Next
       End If
@@ -196,11 +200,6 @@ Public MustInherit Class StateMachine
       m_ActiveMessageSources = Value
       If Value Is Nothing Then
         Return
-      End If
-
-      ' no message sources are allowed once the end state has been reached
-      If m_InEndState AndAlso Value IsNot Nothing Then
-        Throw New StateException("InvalidMessageSource")
       End If
     End Set
   End Property

@@ -339,9 +339,8 @@ Public MustInherit Class StateMachineBase
     Me.m_CurrentState.ExceptionReceived(ex)
 
     ' always abort on abort exceptions
-    If TypeOf (ex) Is StateAbortException AndAlso Me.m_InitializationFlags And StateMachineFlags.ForceEndStateOnAbort Then
-      ' The forced end needs both a StateAbortException and the ForceEndStateOnAbort flag. And
-      ' binds tighter than AndAlso, so the flag test is evaluated as one operand.
+    If TypeOf (ex) Is StateAbortException AndAlso (Me.m_InitializationFlags And StateMachineFlags.ForceEndStateOnAbort) <> 0 Then
+      ' The forced end needs both a StateAbortException and the ForceEndStateOnAbort flag.
       Me.SetNextState(Me.m_EndStateKey)
       ' This is set after the transition, so ReachedEndState handlers run by that transition
       ' still see m_Aborting as False.

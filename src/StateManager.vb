@@ -327,22 +327,27 @@ Public NotInheritable Class StateManager
     builder.Append(ControlChars.CrLf)
 
     Dim ti As ThreadInfo
-    For Each ti In StateManager.ThreadPool
-      builder.Append("  Index: " & StateManager.ThreadPool.IndexOf(ti))
-      builder.Append(ControlChars.CrLf)
-      builder.Append(ti.GetSnapShot())
-      builder.Append(ControlChars.CrLf)
-    Next
+    ' the pools are walked under their locks, as threads are added to them outside SyncRoot
+    SyncLock StateManager.ThreadPool.SyncRoot
+      For Each ti In StateManager.ThreadPool
+        builder.Append("  Index: " & StateManager.ThreadPool.IndexOf(ti))
+        builder.Append(ControlChars.CrLf)
+        builder.Append(ti.GetSnapShot())
+        builder.Append(ControlChars.CrLf)
+      Next
+    End SyncLock
 
     builder.Append("Exclusive threads:")
     builder.Append(ControlChars.CrLf)
 
-    For Each ti In StateManager.ExclusiveThreadPool
-      builder.Append("Index: " & StateManager.ExclusiveThreadPool.IndexOf(ti))
-      builder.Append(ControlChars.CrLf)
-      builder.Append(ti.GetSnapShot())
-      builder.Append(ControlChars.CrLf)
-    Next
+    SyncLock StateManager.ExclusiveThreadPool.SyncRoot
+      For Each ti In StateManager.ExclusiveThreadPool
+        builder.Append("Index: " & StateManager.ExclusiveThreadPool.IndexOf(ti))
+        builder.Append(ControlChars.CrLf)
+        builder.Append(ti.GetSnapShot())
+        builder.Append(ControlChars.CrLf)
+      Next
+    End SyncLock
 
     Trace.WriteLine(builder.ToString(), "StateManager")
 

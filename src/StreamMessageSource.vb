@@ -30,6 +30,9 @@ Public Class StreamMessageSource
   ' typical callbacks for async IO
   Private m_PrivateWaitObject As WaitHandle
   Private Sub AsyncReadCallbackFunction(ByVal ar As IAsyncResult)
+    ' A synchronous completion is ended once, by BeginRead after it stored the operation; the
+    ' stream's own call before that is passed over.
+    If ar.CompletedSynchronously AndAlso ar IsNot Me.m_CurrentAsync Then Return
     Try
       ' Cleared at each completion so RetrieveMessage reports only the most recent operation's
       ' failure.
@@ -47,6 +50,7 @@ Public Class StreamMessageSource
 
   End Sub
   Private Sub AsyncWriteCallbackFunction(ByVal ar As IAsyncResult)
+    If ar.CompletedSynchronously AndAlso ar IsNot Me.m_CurrentAsync Then Return
     Try
       Me.m_ExceptionMessage = Nothing
       Me.m_InternalStream.EndWrite(ar)
@@ -133,9 +137,9 @@ Public Class StreamMessageSource
   Public ReadOnly Property MessageReadySignal() As System.Threading.WaitHandle Implements IMessageSource.MessageReadySignal
     Get
       If Me.m_CurrentAsync Is Nothing Then
-        ' While idle, an already-signaled event is returned so waiters pass at once. Each read
-        ' creates a new event and replaces the stored reference.
-        Me.m_PrivateWaitObject = New ManualResetEvent(True)
+        ' While idle, an already-signaled event is returned so waiters pass at once. It is made
+        ' once and kept until an operation starts.
+        If Me.m_PrivateWaitObject Is Nothing Then Me.m_PrivateWaitObject = New ManualResetEvent(True)
         Return Me.m_PrivateWaitObject
       Else
         If Not (Me.m_PrivateWaitObject Is Nothing) Then

@@ -107,7 +107,9 @@ Friend Class ThreadInfo
                         m_InterruptableWait = True
 
                         ' There are no state machines in this thread. We just wait to be killed
-                        ' or be signalled to be recycled.
+                        ' or be signalled to be recycled. A kill that came before this point
+                        ' ends the thread here; a later one sets m_WakeUp.
+                        If m_ExitThread Then Exit While
                         m_WakeUp.WaitOne()
 
                     Catch thr As ThreadInterruptedException
@@ -385,7 +387,13 @@ Friend Class ThreadInfo
 
                         ' No timeout is passed, because the alarm handle covers expirations.
                         ' The returned index is ignored since every machine is polled again.
-                        WaitHandle.WaitAny(EnumWaitHandles)
+                        ' WaitAny takes at most 64 handles; with more, the wake-up event is
+                        ' waited on for a moment and every machine is polled again.
+                        If EnumWaitHandles.Length > 64 Then
+                            m_WakeUp.WaitOne(10)
+                        Else
+                            WaitHandle.WaitAny(EnumWaitHandles)
+                        End If
                         ' Wheee... We finally received a live one... let's go...
 
                     Catch thr As ThreadInterruptedException
@@ -527,9 +535,12 @@ Friend Class ThreadInfo
         End SyncLock
 
         m_ExitThread = True
-        ' If state machine is wainting, wake it up to do the job
+        ' If state machine is wainting, wake it up to do the job; a thread not yet waiting
+        ' finds the wake-up event set
         If (m_Thread.ThreadState And ThreadState.WaitSleepJoin) <> 0 AndAlso m_InterruptableWait Then
             m_Thread.Interrupt()
+        Else
+            m_WakeUp.Set()
         End If
 
         ' Cleanup alarms.

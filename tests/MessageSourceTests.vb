@@ -16,6 +16,35 @@ Public Class MessageSourceTests
         End Function
     End Class
 
+    ''' <summary>A stream that completes each operation synchronously and, as streams do, calls
+    ''' the callback itself; a second End call fails.</summary>
+    Private Class SyncStream
+        Inherits MemoryStream
+        Implements IAsyncResult
+        Private m_Count As Integer = -1
+        Public Overrides Function BeginRead(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult
+            m_Count = Read(buffer, offset, count)
+            callback(Me)
+            Return Me
+        End Function
+        Public Overrides Function EndRead(ByVal ar As IAsyncResult) As Integer
+            If m_Count < 0 Then Throw New InvalidOperationException("ended twice")
+            EndRead = m_Count
+            m_Count = -1
+        End Function
+        Public Overrides Function BeginWrite(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult
+            Write(buffer, offset, count)
+            Return BeginRead(New Byte() {}, 0, 0, callback, state)
+        End Function
+        Public Overrides Sub EndWrite(ByVal ar As IAsyncResult)
+            EndRead(ar)
+        End Sub
+        Public ReadOnly Property IsCompleted As Boolean = True Implements IAsyncResult.IsCompleted
+        Public ReadOnly Property AsyncWaitHandle As WaitHandle = New ManualResetEvent(True) Implements IAsyncResult.AsyncWaitHandle
+        Public ReadOnly Property AsyncState As Object Implements IAsyncResult.AsyncState
+        Public ReadOnly Property CompletedSynchronously As Boolean = True Implements IAsyncResult.CompletedSynchronously
+    End Class
+
     <Fact>
     Public Sub ManualMessagesFromAnotherThreadArriveInOrder()
         Dim source As New ManualMessageSource
@@ -47,6 +76,19 @@ Public Class MessageSourceTests
         Dim machine As PooledMachine = PooledMachine.Collect(alarm, 1)
         Assert.Equal(New Object() {True}, machine.Messages.ToArray())
         Assert.Null(machine.LastException)
+
+        Dim manual As New ManualMessageSource
+        Dim kept As New AlarmMessageSource(TimeSpan.FromMilliseconds(200), TimeSpan.Zero, MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose)
+        Dim again As PooledMachine = PooledMachine.OnSource(manual, 2)
+        again.Waiting.OnEnter = Sub(s) again.ActiveMessageSources = New IMessageSource() {manual, kept}
+        again.Waiting.OnMessage = Sub(s, m, src)
+                                      again.Messages.Add(m)
+                                      If src Is manual Then again.ActiveMessageSources = again.ActiveMessageSources Else s.MoveTo("Done")
+                                  End Sub
+        again.Start()
+        manual.SendMessage("again")
+        Assert.True(again.Ended.WaitOne(10000))
+        Assert.Equal(New Object() {"again", True}, again.Messages.ToArray())
     End Sub
 
     <Fact>
@@ -104,6 +146,15 @@ Public Class MessageSourceTests
         Assert.Equal(3, bytesRead)
         Assert.Equal("llo", Text.Encoding.ASCII.GetString(read, 0, 3))
         Assert.IsType(Of NotSupportedException)(machine.Messages(2))
+
+        Dim synchronous As New StreamMessageSource(New SyncStream())
+        synchronous.BeginWrite(buffer, 0, 5)
+        Assert.True(synchronous.MessageReady)
+        Assert.Null(synchronous.RetrieveMessage())
+        synchronous.InternalStream.Position = 1
+        synchronous.BeginRead(read, 0, 16)
+        Assert.Null(synchronous.RetrieveMessage())
+        Assert.Equal(4, synchronous.BytesRead)
     End Sub
 
     <Fact>

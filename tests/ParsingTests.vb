@@ -5,6 +5,21 @@ Imports Xunit
 
 Public Class ParsingTests
 
+    ''' <summary>A stream whose reads after the first wait for the gate.</summary>
+    Private Class GatedStream
+        Inherits MemoryStream
+        Public ReadOnly Gate As New ManualResetEvent(False)
+        Public Reads As Integer
+        Public Sub New(ByVal text As String)
+            MyBase.New(Encoding.UTF8.GetBytes(text))
+        End Sub
+        Public Overrides Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
+            Reads += 1
+            If Reads > 1 Then Gate.WaitOne()
+            Return MyBase.Read(buffer, offset, count)
+        End Function
+    End Class
+
     Private Shared Function Reader(ByVal text As String, ByVal parser As IMessageParser, ByVal flags As ParsingStreamReaderFlags) As ParsingStreamReader
         Return New ParsingStreamReader(New MemoryStream(Encoding.UTF8.GetBytes(text)), parser, flags)
     End Function
@@ -38,6 +53,10 @@ Public Class ParsingTests
         parser.Parse(queue, chars)
         Assert.Equal(New Object() {"a", "b", "c", "d"}, queue.ToArray())
         Assert.Equal("e", New String(chars))
+
+        Dim split As String = New String("a"c, 1023) & "é"
+        Dim machine As PooledMachine = PooledMachine.Collect(Reader(split & vbLf, New ParsingClass(ParsingType.LineBreak), ParsingStreamReaderFlags.None), 0)
+        Assert.Equal(New Object() {split, Nothing}, machine.Messages.ToArray())
     End Sub
 
     <Fact>
@@ -62,6 +81,15 @@ Public Class ParsingTests
 
         Refused("CantCallStartRead", Sub() Reader("", New ParsingClass(ParsingType.LineBreak), ParsingStreamReaderFlags.None).StartRead())
         Refused("IllegalParameterValue", Sub() source.MaxInternalQueueSize = 31)
+
+        Dim gated As New GatedStream("ab")
+        Dim stopped As New ParsingStreamReader(gated, New ParsingClass(ParsingType.LineBreak), ParsingStreamReaderFlags.QueueFinalChars)
+        Assert.True(SpinWait.SpinUntil(Function() gated.Reads = 2, 10000))
+        stopped.StopRead()
+        gated.Gate.Set()
+        Thread.Sleep(200)
+        Assert.Equal(New Object() {"ab", Nothing}, PooledMachine.Collect(stopped, 0).Messages.ToArray())
+        Assert.False(stopped.MessageReady)
     End Sub
 
 End Class

@@ -176,6 +176,14 @@ Public Class PooledMachineTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() StateManager.MaxThreadPoolSize = 201)
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() StateManager.MachinesPerThreadThreshold = 0)
         Assert.Equal(4, StateManager.MaxThreadPoolSize)
+
+        Dim many() As IMessageSource = Enumerable.Range(0, 65).Select(Function(i) CType(New ManualMessageSource, IMessageSource)).ToArray()
+        Dim crowded As PooledMachine = PooledMachine.OnSource(many(0), 1)
+        crowded.Waiting.OnEnter = Sub(s) crowded.ActiveMessageSources = many
+        crowded.Start()
+        Thread.Sleep(100)
+        CType(many(64), ManualMessageSource).SendMessage(1)
+        Assert.True(Wait(crowded.Ended))
     End Sub
 
 End Class

@@ -96,7 +96,11 @@ Public Class DirectMachine
     Public ReadOnly Visited As New List(Of String)
 
     Public Sub New(ByVal ParamArray states() As DynamicState)
-        MyBase.New(StateMachineFlags.None, states)
+        Me.New(StateMachineFlags.None, states)
+    End Sub
+
+    Public Sub New(ByVal flags As StateMachineFlags, ByVal ParamArray states() As DynamicState)
+        MyBase.New(flags, states)
         StateTransitionMonitor = AddressOf Visited.Add
     End Sub
 End Class

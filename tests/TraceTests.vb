@@ -35,14 +35,14 @@ Public Class TraceTests
             Sub(collected)
                 PooledMachine.Level(SCTraceSwitch.TraceOptions.MessageReceived Or SCTraceSwitch.TraceOptions.ExceptionReceived Or SCTraceSwitch.TraceOptions.FinalState)
                 machine.Start()
-                source.SendMessage("boom")
+                source.SendMessage("say ""boom""")
                 ' The final state is traced after ReachedEndState is raised.
                 Assert.True(SpinWait.SpinUntil(Function() collected.GetData.Tables(0).Rows.Count = 3, 10000))
             End Sub)
 
         Assert.Equal("bad, input", machine.LastException.Message)
         Dim rows As DataRowCollection = listener.GetData.Tables(0).Rows
-        Assert.Equal(New Object() {"MessageReceived", "T1", "PooledMachine", "Waiting", source.ToString(), "boom", DBNull.Value}, rows(0).ItemArray)
+        Assert.Equal(New Object() {"MessageReceived", "T1", "PooledMachine", "Waiting", source.ToString(), "say ""boom""", DBNull.Value}, rows(0).ItemArray)
         Assert.Equal("ExceptionReceived", rows(1)("EventType"))
         Assert.Equal("Waiting", rows(1)("CurrentState"))
         Assert.Contains("bad, input", CStr(rows(1)("Exception")))
@@ -53,6 +53,7 @@ Public Class TraceTests
         Dim lines() As String = Text.Encoding.UTF8.GetString(output.ToArray()).TrimEnd().Split(New String() {Environment.NewLine}, StringSplitOptions.None)
         Assert.Equal("""EventType"",""MachineName"",""MachineType"",""CurrentState"",""MessageSource"",""Message"",""Exception""", lines(0).TrimStart(ChrW(&HFEFF)))
         Assert.Equal("""FinalState"",""T1"",""PooledMachine"",""Done"","""","""",""""", lines(lines.Length - 1))
+        Assert.Equal("""MessageReceived"",""T1"",""PooledMachine"",""Waiting"",""" & source.ToString() & """,""say """"boom"""""",""""", lines(1))
         Assert.Contains("bad  input", lines(2))
     End Sub
 

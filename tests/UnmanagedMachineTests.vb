@@ -35,6 +35,11 @@ Public Class UnmanagedMachineTests
         machine.SendMessage("go", Nothing)
         Assert.True(machine.MessageReady)
         Assert.Equal(StateException.GetResourceString("InvalidState"), machine.LastException.Message)
+
+        Dim unnamed As New DirectMachine(New TestState("Start", Sub(s) s.MoveTo(Nothing)), New TestState("End"))
+        unnamed.SendMessage("go", Nothing)
+        Assert.True(unnamed.MessageReady)
+        Assert.IsType(Of ArgumentNullException)(unnamed.LastException)
     End Sub
 
     <Fact>
@@ -48,6 +53,14 @@ Public Class UnmanagedMachineTests
         machine.LastException = Nothing
         machine.AbortStateMachine()
         Assert.Null(machine.LastException)
+
+        Dim received As Exception = Nothing
+        Dim start As New TestState("Start") With {.OnException = Sub(s, ex) received = ex}
+        Dim kept As New DirectMachine(StateMachineFlags.RaiseEndStateEventAfterSignal, start, New TestState("End"))
+        kept.SendMessage("wait", Nothing)
+        kept.AbortStateMachine()
+        Assert.IsType(Of StateAbortException)(received)
+        Assert.False(kept.MessageReady)
     End Sub
 
     <Fact>
