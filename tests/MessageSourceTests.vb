@@ -78,9 +78,8 @@ Public Class MessageSourceTests
         Assert.Null(machine.LastException)
 
         Dim manual As New ManualMessageSource
-        Dim kept As New AlarmMessageSource(TimeSpan.FromMilliseconds(200), TimeSpan.Zero, MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose)
         Dim again As PooledMachine = PooledMachine.OnSource(manual, 2)
-        again.Waiting.OnEnter = Sub(s) again.ActiveMessageSources = New IMessageSource() {manual, kept}
+        again.Waiting.OnEnter = Sub(s) again.ActiveMessageSources = New IMessageSource() {manual, New AlarmMessageSource(TimeSpan.FromMilliseconds(200), TimeSpan.Zero, MessageSourceFlags.OneShot Or MessageSourceFlags.AutoDispose)}
         again.Waiting.OnMessage = Sub(s, m, src)
                                       again.Messages.Add(m)
                                       If src Is manual Then again.ActiveMessageSources = again.ActiveMessageSources Else s.MoveTo("Done")
