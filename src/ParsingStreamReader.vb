@@ -99,6 +99,7 @@ Public NotInheritable Class ParsingStreamReader
         Me.m_BaseStream = BaseStream
         If UseEncoder Is Nothing Then UseEncoder = New UTF8Encoding
         Me.m_Encoding = UseEncoder
+        Me.m_Decoder = UseEncoder.GetDecoder()
         Me.m_Parser = Parser
         Me.m_flags = flags
 
@@ -121,7 +122,6 @@ Public NotInheritable Class ParsingStreamReader
         Dim storedcharlength As Integer
         ' One decoder serves every buffer, so the bytes of a character split across two reads
         ' carry over to the next.
-        If m_Decoder Is Nothing Then m_Decoder = m_Encoding.GetDecoder()
         datadecoder = m_Decoder
 
         ' Zero bytes means end of stream, or a stop through StopRead.

@@ -198,9 +198,6 @@ Public MustInherit Class StateMachine
       End If
 
       m_ActiveMessageSources = Value
-      If Value Is Nothing Then
-        Return
-      End If
     End Set
   End Property
 
