@@ -6,11 +6,6 @@ Option Strict On
 #End Region
 
 
-#Region " Public Structures, Enums and Delegates "
-
-#End Region
-
-
 #Region " Public Interfaces "
 
 ''' <summary>
