@@ -207,7 +207,7 @@ Public NotInheritable Class ParsingStreamReader
                 If bytesread = 1 And (Me.m_flags And ParsingStreamReaderFlags.ReadSingleChars) <> 0 Then
                     ' In single-char mode each byte is collected, and nothing is parsed until the
                     ' buffer fills or the timer fires.
-                    Me.m_CurrentBuffer(Me.m_NextReadLocation) = CByte(Me.m_SingleCharBuf(0))
+                    Me.m_CurrentBuffer(Me.m_NextReadLocation) = Me.m_SingleCharBuf(0)
                     Me.m_NextReadLocation += 1
                     ' After BUFFERLENGTH bytes the collected data is processed as one full read.
                     ' Otherwise another one-byte read is started.
@@ -285,7 +285,7 @@ Public NotInheritable Class ParsingStreamReader
                 m_InternalPollTimer.Change(200, Timeout.Infinite)
             Else
                 ' Reads at most BUFFERLENGTH bytes, even though the array has one more slot.
-                temp = m_BaseStream.BeginRead(CType(Me.m_CurrentBuffer, Byte()), 0, BUFFERLENGTH, AddressOf Me.AsyncReadCallbackFunction, Nothing)
+                temp = m_BaseStream.BeginRead(Me.m_CurrentBuffer, 0, BUFFERLENGTH, AddressOf Me.AsyncReadCallbackFunction, Nothing)
             End If
 
         Catch ex As Exception

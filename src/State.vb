@@ -102,7 +102,7 @@ Public MustInherit Class State
        ' available there.
        m_Machine.LastException = ex
         'call and wait for abort to occur
-        NextState((Machine.m_EndStateKey))
+        NextState(Machine.m_EndStateKey)
     End Sub
 
 

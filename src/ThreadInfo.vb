@@ -157,7 +157,7 @@ Friend Class ThreadInfo
                     ' ReleaseMachine, RemoveStateMachine will get called via there, 
                     ' the ReleaseMachine method is not required to be called by the user
                     ' so we have to be aware of the possibility that he does not.
-                    RemoveStateMachine(DirectCast(SM, StateMachine))
+                    RemoveStateMachine(SM)
 
                     ' Return one index into the m_StateMachines Array as we have removed 
                     ' this state machine and we still have to work on the next
@@ -362,7 +362,7 @@ Friend Class ThreadInfo
                         ' machine.
                         If SM IsNot Nothing Then
                             ' If so we remove 
-                            RemoveStateMachine(DirectCast(SM, StateMachine))
+                            RemoveStateMachine(SM)
                         End If
 
                     Catch ex As Exception
@@ -572,7 +572,7 @@ Friend Class ThreadInfo
             ' State machines and their message sources
             SyncLock m_StateMachines.SyncRoot
                 For Each SM As StateMachine In m_StateMachines
-                    .Append(DirectCast(SM, StateMachineBase).ToString)
+                    .Append(SM.ToString)
                     .Append(",")
                     If SM.ActiveMessageSources IsNot Nothing Then
                         For Each Source In SM.ActiveMessageSources
@@ -582,7 +582,7 @@ Friend Class ThreadInfo
                             Else
                                 .Append("-")
                             End If
-                            .Append(DirectCast(Source, Object).ToString)
+                            .Append(Source.ToString)
                         Next
                     End If
                     .Append(vbNewLine)
