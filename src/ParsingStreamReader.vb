@@ -117,12 +117,9 @@ Public NotInheritable Class ParsingStreamReader
 
     'internally processes any and all buffers that are read from the 'stream'
     Private Sub ProcessIncomingBuffer(ByVal validbytes As Integer)
-        Dim datadecoder As Decoder, charcount As Integer
+        Dim charcount As Integer
         Dim ncalculated() As Char
         Dim storedcharlength As Integer
-        ' One decoder serves every buffer, so the bytes of a character split across two reads
-        ' carry over to the next.
-        datadecoder = m_Decoder
 
         ' Zero bytes means end of stream, or a stop through StopRead.
         If validbytes = 0 Then
@@ -136,7 +133,7 @@ Public NotInheritable Class ParsingStreamReader
             Me.m_ParsedQueue.Enqueue(Nothing)
         Else
             'Find out how many chars are necessary to calculate the string
-            charcount = datadecoder.GetCharCount(Me.m_CurrentBuffer, 0, validbytes)
+            charcount = Me.m_Decoder.GetCharCount(Me.m_CurrentBuffer, 0, validbytes)
             If Me.m_StoredChars Is Nothing Then
                 'no partial string was available after the last pass, so transform
                 ReDim ncalculated(charcount - 1)
@@ -153,7 +150,7 @@ Public NotInheritable Class ParsingStreamReader
                 Me.m_StoredChars = Nothing
             End If
             'put the new array at the right location
-            datadecoder.GetChars(Me.m_CurrentBuffer, 0, validbytes, ncalculated, storedcharlength)
+            Me.m_Decoder.GetChars(Me.m_CurrentBuffer, 0, validbytes, ncalculated, storedcharlength)
 
             'clean up the remaining "trash" and put into 
             'queue the pending data
@@ -277,15 +274,14 @@ Public NotInheritable Class ParsingStreamReader
     '''  AddHandler and AddressOf keywords.</summary>
     Private Sub InternalStartRead()
         Try
-            Dim temp As IAsyncResult
             If (Me.m_flags And ParsingStreamReaderFlags.ReadSingleChars) <> 0 Then
-                temp = m_BaseStream.BeginRead(Me.m_SingleCharBuf, 0, 1, AddressOf Me.AsyncReadCallbackFunction, Nothing)
+                m_BaseStream.BeginRead(Me.m_SingleCharBuf, 0, 1, AddressOf Me.AsyncReadCallbackFunction, Nothing)
                 ' The flush timer is re-armed for 200 ms on every single-byte read, so it fires
                 ' only after input goes quiet.
                 m_InternalPollTimer.Change(200, Timeout.Infinite)
             Else
                 ' Reads at most BUFFERLENGTH bytes, even though the array has one more slot.
-                temp = m_BaseStream.BeginRead(Me.m_CurrentBuffer, 0, BUFFERLENGTH, AddressOf Me.AsyncReadCallbackFunction, Nothing)
+                m_BaseStream.BeginRead(Me.m_CurrentBuffer, 0, BUFFERLENGTH, AddressOf Me.AsyncReadCallbackFunction, Nothing)
             End If
 
         Catch ex As Exception

@@ -90,7 +90,6 @@ Public NotInheritable Class ProcessMessageSource
         Me.m_hooked = False
         Me.m_processterminated = False
         Me.m_messageretrieved = False
-        Dim myprocess As New Process
         Try
             ' Process.Start exceptions propagate unchanged to the caller.
             Me.m_process = Process.Start(processfilename, processcmdline)

@@ -176,7 +176,6 @@ Public MustInherit Class StateMachine
     End Get
     Set(ByVal Value As IMessageSource())
       Dim source As IMessageSource
-      Dim disposable As IDisposable
 
       ' no message sources are allowed once the end state has been reached
       If m_InEndState AndAlso Value IsNot Nothing Then
@@ -189,8 +188,7 @@ Public MustInherit Class StateMachine
           ' AutoDispose sources in the old list are disposed unless the new list keeps them.
           If (source.Flags And MessageSourceFlags.AutoDispose) <> 0 AndAlso (Value Is Nothing OrElse Array.IndexOf(Value, source) < 0) Then
             Try
-              disposable = CType(source, IDisposable)
-              disposable.Dispose()
+              CType(source, IDisposable).Dispose()
             Catch
             End Try
           End If
@@ -206,8 +204,7 @@ Public MustInherit Class StateMachine
     Set(ByVal Value As IMessageSource)
       ' A single source is wrapped in a one-element array and goes through the same disposal and
       ' end-state rules.
-      Dim [single]() As IMessageSource = {Value}
-      Me.ActiveMessageSources = [single]
+      Me.ActiveMessageSources = New IMessageSource() {Value}
     End Set
   End Property
 
