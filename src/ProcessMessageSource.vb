@@ -30,8 +30,6 @@ Public NotInheritable Class ProcessMessageSource
             Me.m_process = Process.GetProcessById(processid)
         Catch ia As ArgumentException
             Throw New StateException("InvalidProcessId")
-        Catch ex As Exception
-            Throw ex
         End Try
 
         ' If the process has already exited, no handler is hooked and m_processtostring stays
@@ -65,8 +63,6 @@ Public NotInheritable Class ProcessMessageSource
             Else
                 Throw i
             End If
-        Catch ex As Exception
-            Throw ex
         End Try
 
     End Sub
@@ -90,16 +86,8 @@ Public NotInheritable Class ProcessMessageSource
         Me.m_hooked = False
         Me.m_processterminated = False
         Me.m_messageretrieved = False
-        Try
-            ' Process.Start exceptions propagate unchanged to the caller.
-            Me.m_process = Process.Start(processfilename, processcmdline)
-        Catch win As System.ComponentModel.Win32Exception
-            Throw win
-        Catch ia As ArgumentException
-            Throw ia
-        Catch ex As Exception
-            Throw ex
-        End Try
+        ' Process.Start exceptions propagate unchanged to the caller.
+        Me.m_process = Process.Start(processfilename, processcmdline)
 
         If Me.m_process.HasExited Then
             'Bad luck, message is ready immediately!
@@ -120,8 +108,6 @@ Public NotInheritable Class ProcessMessageSource
             Else
                 Throw i
             End If
-        Catch ex As Exception
-            Throw ex
         End Try
 
     End Sub

@@ -65,9 +65,6 @@ Public MustInherit Class State
                 'exceptionreceived code
                 insideexceptionreceived = False
             End If
-        Catch ex As Exception
-            ' Any other failure of the transition goes on to the caller's error handling.
-            Throw
         End Try
     End Sub
 

@@ -260,13 +260,9 @@ Public MustInherit Class StateMachineBase
     ' *** do the state change ***
 
     ' set the next state, include provision for multiple calls to the end state
-    Try
-      ' An unknown name throws from GetState before the assignment, so the current state stays
-      ' as it was and no monitor or EnterState call happens.
-      Me.m_CurrentState = Me.GetState(NextState)
-    Catch ex As Exception
-      Throw ex
-    End Try
+    ' An unknown name throws from GetState before the assignment, so the current state stays
+    ' as it was and no monitor or EnterState call happens.
+    Me.m_CurrentState = Me.GetState(NextState)
 
     ' signal that a state transition has occurred
     If m_TraceSwitch.OnStateTransition Then
