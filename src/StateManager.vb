@@ -93,8 +93,6 @@ Public NotInheritable Class StateManager
 
     Dim datmob As ThreadInfo
     Dim localcount As Integer
-    If m_TraceSwitch.Level = TraceLevel.Verbose Then
-    End If
 
     ' atomic action
     SyncLock ThreadPool.SyncRoot
@@ -122,23 +120,17 @@ Public NotInheritable Class StateManager
 
     End SyncLock
 
-    ' need more threads if exceeded the limit
-    If m_TraceSwitch.Level = TraceLevel.Verbose Then
-    End If
-
     ' look for an abandoned thread
     If localcount > m_MaxThreads Then
 
       ' couldn't find an appropriate thread, need to find one that is safe to kill, get rid of it
       ' and recover the state machines it was running
-      If m_TraceSwitch.Level = TraceLevel.Verbose Then
-      End If
 
       ' get rid of thread and recover machines
       FindThreadToUse.KillTheThread(True)
 
       ' recall this routine after the search
-      Return (FindThreadToUse())
+      Return FindThreadToUse()
 
     End If
 
@@ -153,8 +145,6 @@ Public NotInheritable Class StateManager
     If localcount < m_MaxThreads AndAlso datm > m_MachinesPerThreadThreshold Then
 
       ' flag that no appropriate thread could be found otherwise
-      If m_TraceSwitch.Level = TraceLevel.Verbose Then
-      End If
       ' A new thread is requested only while fewer than MaxThreadPoolSize threads are live and
       ' even the least loaded thread exceeds the threshold. Example with the defaults: 3 threads
       ' whose best holds 9 machines gives Nothing; if the best holds 8, the machine joins that

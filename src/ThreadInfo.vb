@@ -81,7 +81,7 @@ Friend Class ThreadInfo
 
         ' We have to stay in this cycle until the m_ExitThread member is set to true.
         ' For the rest we wait for messages in sources.
-        While Not (False)
+        While True
 
             '
             ' Send abort messages to the state machines.
