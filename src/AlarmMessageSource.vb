@@ -74,15 +74,15 @@ Public NotInheritable Class AlarmMessageSource
     Public Overrides Function RetrieveMessage() As Object
         ' Several elapses before retrieval collapse into one message, because the flag is a
         ' Boolean, not a count.
-        Dim temp As Boolean
+        Dim elapsed As Boolean
         SyncLock Me
-            temp = Me.m_TimerElapsed
+            elapsed = Me.m_TimerElapsed
             Me.m_TimerElapsed = False
             ' Resetting the event keeps the machine from waking again until the next Callback.
             Me.SetExistingWaitHandle(False)
         End SyncLock
         ' Boxed Boolean; False if nothing had elapsed since the last retrieval.
-        Return temp
+        Return elapsed
     End Function
 
     ''' <summary>Get returns True only if the source has an object

@@ -22,7 +22,7 @@ Public NotInheritable Class ParsingClass
     ''' consumed.
     ''' </summary>
     Private Sub Parse(ByVal que As System.Collections.Queue, ByRef Chars() As Char) Implements IMessageParser.Parse
-        Dim loc, ind As Integer
+        Dim loc, length As Integer
         Dim text As String
         Dim nextstartpos As Integer
         Select Case Me.m_ParsingType
@@ -31,16 +31,16 @@ Public NotInheritable Class ParsingClass
                     ' The function returns the length of the next token starting at loc and sets
                     ' nextstartpos past its terminator. Leaving nextstartpos equal to loc means no
                     ' complete token remains.
-                    ind = Me.m_ParsingFunc.Invoke(Chars, loc, nextstartpos)
+                    length = Me.m_ParsingFunc.Invoke(Chars, loc, nextstartpos)
                     If nextstartpos = loc Then
                         'exit condition 1. If nextstartpos = StartLoc there
                         'are no more line breaks or terminators, exit
                         Exit Do
                     End If
-                    ' The token excludes its terminator. For "ab" CR LF "cd" from 0, ind is 2 and
+                    ' The token excludes its terminator. For "ab" CR LF "cd" from 0, length is 2 and
                     ' nextstartpos is 4, so "ab" is queued. The next call finds no terminator and
                     ' "cd" is kept.
-                    text = New String(Chars, loc, ind)
+                    text = New String(Chars, loc, length)
                     que.Enqueue(text)
                     loc = nextstartpos
                 Loop
@@ -123,19 +123,19 @@ Public NotInheritable Class ParsingClass
         ' found.
         NextStart = StartLoc
         Dim counter As Integer
-        Dim cr As Char
+        Dim ch As Char
         Dim length As Integer
         ' If the loop ends without a terminator, the function returns 0 with NextStart still at
         ' StartLoc.
         For counter = StartLoc To UBound(Chars)
-            cr = Chars(counter)
+            ch = Chars(counter)
             ' A lone LF ends a line. An LF right at StartLoc gives an empty line: length 0, with
             ' NextStart moved on by one.
-            If cr = ControlChars.Lf Then
+            If ch = ControlChars.Lf Then
                 'It is a line feed
                 NextStart = counter + 1
                 Return counter - StartLoc
-            ElseIf cr = ControlChars.Cr Then
+            ElseIf ch = ControlChars.Cr Then
                 ' A CR as the last char may be the first half of a CR LF split across reads, so no
                 ' token is reported and the CR stays for the next pass.
                 If counter = UBound(Chars) Then

@@ -154,8 +154,8 @@ End Class
 ''' </summary>
 Public Class StateCoderTraceEvent
     Private m_TraceType As SCTraceSwitch.TraceOptions
-    Private m_Name As String
-    Private m_Machine As String
+    Private m_MachineName As String
+    Private m_MachineType As String
     Private m_Msg As String
     Private m_Source As String
     Private m_CurrentState As String
@@ -169,12 +169,12 @@ Public Class StateCoderTraceEvent
     End Property
     Public ReadOnly Property MachineName() As String
         Get
-            Return m_Name
+            Return m_MachineName
         End Get
     End Property
     Public ReadOnly Property MachineType() As String
         Get
-            Return m_Machine
+            Return m_MachineType
         End Get
     End Property
     Public ReadOnly Property Message() As String
@@ -199,8 +199,8 @@ Public Class StateCoderTraceEvent
     End Property
 
     Public Sub New(ByVal TraceType As SCTraceSwitch.TraceOptions, ByVal Machine As StateMachineBase, ByVal msg As Object, ByVal source As Object, ByVal ex As Exception)
-        m_Name = Machine.Name
-        m_Machine = Machine.GetType().Name
+        m_MachineName = Machine.Name
+        m_MachineType = Machine.GetType().Name
         ' Requires a non-null machine with a non-null current state, since ToString is called
         ' on both.
         m_CurrentState = Machine.m_CurrentState.ToString()
@@ -240,10 +240,10 @@ Public Class StateCoderTraceEvent
     ''' gives "Pump".
     ''' </summary>
     Private Function FormName() As String
-        If Not (m_Name Is Nothing) AndAlso (m_Name.Length > 0) Then
-            Return m_Machine + " (" + m_Name + ")"
+        If Not (m_MachineName Is Nothing) AndAlso (m_MachineName.Length > 0) Then
+            Return m_MachineType + " (" + m_MachineName + ")"
         Else
-            Return m_Machine
+            Return m_MachineType
         End If
     End Function
     ''' <summary>
@@ -448,9 +448,9 @@ Public Class SCTraceListener
         Dim fout As New StreamWriter(outputstream)
         Dim col As DataColumn
         Dim row As DataRow
-        ' ItemCount is true only before the first field of a line, so commas go between fields
+        ' FirstItem is true only before the first field of a line, so commas go between fields
         ' and never before the first one.
-        Dim ItemCount As Boolean = True
+        Dim FirstItem As Boolean = True
         Dim item As Object
         Dim strval As String
 
@@ -458,10 +458,10 @@ Public Class SCTraceListener
 
             ' Write the columns
             For Each col In m_table.Columns
-                If Not ItemCount Then
+                If Not FirstItem Then
                     fout.Write(",")
                 Else
-                    ItemCount = False
+                    FirstItem = False
                 End If
                 ' Column names are written quoted, as the header line.
                 fout.Write("""" + col.ColumnName + """")
@@ -470,12 +470,12 @@ Public Class SCTraceListener
 
             ' Write the rows
             For Each row In m_table.Rows
-                ItemCount = True
+                FirstItem = True
                 For Each item In row.ItemArray()
-                    If Not ItemCount Then
+                    If Not FirstItem Then
                         fout.Write(",")
                     Else
-                        ItemCount = False
+                        FirstItem = False
                     End If
                     If TypeOf item Is String Then
                         strval = CStr(item)

@@ -261,8 +261,8 @@ Public MustInherit Class StateMachine
           If delval.Target.GetType().IsSubclassOf(GetType(Control)) Then
 
             ' post the reflected call to the work queue
-            Dim auxormal As Control = CType(delval.Target, Control)
-            auxormal.Invoke(delval, New Object() {sender})
+            Dim targetControl As Control = CType(delval.Target, Control)
+            targetControl.Invoke(delval, New Object() {sender})
             Continue For
           End If
         End If

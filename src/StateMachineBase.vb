@@ -161,14 +161,14 @@ Public MustInherit Class StateMachineBase
     Me.m_InEndState = True
 
     ' !! signals and events are complicated !!
-    Dim BeforeAfter As Boolean
+    Dim EventRaised As Boolean
     ' By default the event is raised first and the wait handle is set afterwards.
     ' RaiseEndStateEventAfterSignal reverses that order so waiters are released before handlers
-    ' run. BeforeAfter records whether the event has already been raised, so it is raised
+    ' run. EventRaised records whether the event has already been raised, so it is raised
     ' exactly once either way.
     If (Me.m_InitializationFlags And StateMachineFlags.RaiseEndStateEventAfterSignal) = 0 Then
       RaiseEndStateEvent(Me)
-      BeforeAfter = True
+      EventRaised = True
     End If
 
     ' optionally called when start of state machine needs to signal a state machine operation
@@ -182,7 +182,7 @@ Public MustInherit Class StateMachineBase
     End If
 
     ' event if sych object have shown up
-    If BeforeAfter = False Then
+    If EventRaised = False Then
       RaiseEndStateEvent(Me)
     End If
 

@@ -89,20 +89,20 @@ Public NotInheritable Class StateManager
     ' make this non-synch - might not get a useful number but will get the best gues, prefer
     ' to block that have critical sections locked
     Dim usage As Integer
-    Dim datm As Integer = Integer.MaxValue
+    Dim lowestusage As Integer = Integer.MaxValue
 
-    Dim datmob As ThreadInfo
+    Dim candidate As ThreadInfo
     Dim localcount As Integer
 
     ' atomic action
     SyncLock ThreadPool.SyncRoot
 
-      For Each datmob In ThreadPool
+      For Each candidate In ThreadPool
 
         ' only count the number of machines using a thread that are defined as being
         ' in a greater thread - been approximating here as small, so need to correct
         ' and also handle part of useful object in expensive call
-        usage = datmob.ThreadUsage
+        usage = candidate.ThreadUsage
         ' A usage of Integer.MaxValue is left out of the live-thread count, and such a thread is
         ' never chosen because the comparison below is strictly less than the starting value.
         If usage < Integer.MaxValue Then
@@ -110,10 +110,10 @@ Public NotInheritable Class StateManager
         End If
 
         ' track best option during search
-        If usage < datm Then
+        If usage < lowestusage Then
           ' Strict less-than keeps the first of several equally loaded threads.
-          FindThreadToUse = datmob
-          datm = usage
+          FindThreadToUse = candidate
+          lowestusage = usage
         End If
 
       Next
@@ -142,7 +142,7 @@ Public NotInheritable Class StateManager
     End If
 
     ' need more threads if exceeded the limit
-    If localcount < m_MaxThreads AndAlso datm > m_MachinesPerThreadThreshold Then
+    If localcount < m_MaxThreads AndAlso lowestusage > m_MachinesPerThreadThreshold Then
 
       ' flag that no appropriate thread could be found otherwise
       ' A new thread is requested only while fewer than MaxThreadPoolSize threads are live and
