@@ -373,35 +373,33 @@ Friend Class ThreadInfo
                 End SyncLock
                 WaitHandles.Add(m_WakeUp)
 
-                If WaitHandles.Count > 0 Then
-                    Try
-                        Dim EnumWaitHandles As WaitHandle()
-                        ReDim EnumWaitHandles(WaitHandles.Count - 1)
+                Try
+                    Dim EnumWaitHandles As WaitHandle()
+                    ReDim EnumWaitHandles(WaitHandles.Count - 1)
 
-                        For i = 0 To WaitHandles.Count - 1
-                            EnumWaitHandles(i) = DirectCast(WaitHandles.Item(i), WaitHandle)
-                        Next
+                    For i = 0 To WaitHandles.Count - 1
+                        EnumWaitHandles(i) = DirectCast(WaitHandles.Item(i), WaitHandle)
+                    Next
 
-                        ' Wait for any of the signals in the Enum array.
-                        m_InterruptableWait = True
+                    ' Wait for any of the signals in the Enum array.
+                    m_InterruptableWait = True
 
-                        ' No timeout is passed, because the alarm handle covers expirations.
-                        ' The returned index is ignored since every machine is polled again.
-                        ' WaitAny takes at most 64 handles; with more, the wake-up event is
-                        ' waited on for a moment and every machine is polled again.
-                        If EnumWaitHandles.Length > 64 Then
-                            m_WakeUp.WaitOne(10)
-                        Else
-                            WaitHandle.WaitAny(EnumWaitHandles)
-                        End If
-                        ' Wheee... We finally received a live one... let's go...
+                    ' No timeout is passed, because the alarm handle covers expirations.
+                    ' The returned index is ignored since every machine is polled again.
+                    ' WaitAny takes at most 64 handles; with more, the wake-up event is
+                    ' waited on for a moment and every machine is polled again.
+                    If EnumWaitHandles.Length > 64 Then
+                        m_WakeUp.WaitOne(10)
+                    Else
+                        WaitHandle.WaitAny(EnumWaitHandles)
+                    End If
+                    ' Wheee... We finally received a live one... let's go...
 
-                    Catch thr As ThreadInterruptedException
-                        ' Better run to work on a statemachine.
-                    Finally
-                        m_InterruptableWait = False
-                    End Try
-                End If
+                Catch thr As ThreadInterruptedException
+                    ' Better run to work on a statemachine.
+                Finally
+                    m_InterruptableWait = False
+                End Try
             End If
         End While
 
